@@ -40,6 +40,16 @@ Public Class TrådfriBulb
         Sunrise = 15920335
     End Enum
 
+    ''' <summary>
+    ''' The temperature device's choices. They have ColorName's numbers, since the chosen value is
+    ''' sent as a ColorName and the poll writes ColorName numbers into the same device.
+    ''' </summary>
+    Public Enum ColorTemperature As Integer
+        Cool = ColorName.Cool
+        Normal = ColorName.Normal
+        Warm = ColorName.Warm
+    End Enum
+
     Public Property Value As Integer       'Dim level, between 0-100%
     Public Property Color As ColorName
     Public Property BulbType As BulbTypes

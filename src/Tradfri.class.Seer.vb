@@ -70,6 +70,7 @@ Public Class CurrentPlugin
         Me.Settings = New Settings
 
         RegisterWebPage(hubPageName, "Configure Trådfri", "Trådfri Configuration")
+        RegisterWebPage(devicePageName, "Trådfri devices", "Trådfri Devices")
 
 
         Trådfri.InitializeTrådfri()
@@ -1374,7 +1375,7 @@ Public Class CurrentPlugin
                         group.SetSceneAsync(CInt(CC.ControlValue))
                     End If
                 Case "ColorTemperature"
-                    Dim bulb As TrådfriBulb = Trådfri.Bulbs.Where(Function(b As TrådfriBulb) b.TemperatureDeviceRef = CC.Ref).FirstOrDefault
+                    Dim bulb As TrådfriBulb = Trådfri.Bulbs.Concat(Trådfri.Groups).Where(Function(b As TrådfriBulb) b.TemperatureDeviceRef = CC.Ref).FirstOrDefault
                     If bulb IsNot Nothing Then
                         ' The chosen value is cast to ColorName. The temperature device offers
                         ' ColorTemperature values and the colour device offers ColorName values,
