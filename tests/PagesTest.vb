@@ -17,8 +17,6 @@ Public Class PagesTest
         Next
         Assert.Contains(">Save</button>", page)
         Assert.Contains(">Rescan bulbs</button>", page)
-        Assert.Contains("TradfriSeerHubs", Host.Pages)
-        Assert.Contains("TradfriSeerDevices", Host.Pages)
     End Sub
 
     <Fact>

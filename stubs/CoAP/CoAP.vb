@@ -37,12 +37,6 @@ End Namespace
 
 Namespace Com.AugustCellars.CoAP.Log
     Public Enum LogLevel
-        All
-        Debug
-        Info
-        Warning
-        [Error]
-        Fatal
         None
     End Enum
     ''' <summary>Kept for the callers: this library logs nothing.</summary>
@@ -133,12 +127,6 @@ Namespace Com.AugustCellars.CoAP
         Friend Sub New(m As CoapMessage)
             message = m
         End Sub
-        ''' <summary>Class * 32 + detail (69 = 2.05, 132 = 4.04).</summary>
-        Public ReadOnly Property Code As Integer
-            Get
-                Return message.Code
-            End Get
-        End Property
         ''' <summary>The payload as UTF-8 text; "" when there is none.</summary>
         Public ReadOnly Property PayloadString As String
             Get

@@ -143,7 +143,6 @@ Namespace HomeSeerAPI
 
     Public Enum ePairStatusControl
         Status = 1
-        Control = 2
         Both = 3
     End Enum
 
