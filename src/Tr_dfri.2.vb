@@ -452,12 +452,15 @@ Public Class TrådfriHub
         'Build the pre-shared key for secure communication
         Dim sitePSK As New COSE.OneKey()
         sitePSK.Add(COSE.CoseKeyKeys.KeyType, COSE.GeneralValues.KeyType_Octet)
-        ' The hub key string is used as the DTLS pre-shared key, as its UTF-8 bytes. The endpoint
-        ' is built once, so changing Key afterwards does not change the key in use.
+        ' The hub key string is used as the DTLS pre-shared key, as its UTF-8 bytes. After Key is
+        ' changed, calling this again builds a new endpoint with it.
         sitePSK.Add(COSE.CoseKeyParameterKeys.Octet_k, PeterO.Cbor.CBORObject.FromObject(System.Text.Encoding.UTF8.GetBytes(Key)))
 
+        Dim replacedEndPoint = endPoint
         endPoint = New DTLSClientEndPoint(sitePSK)
         endPoint.Start()
+        ' The endpoint built with the old key is stopped, ending its DTLS session and socket.
+        If replacedEndPoint IsNot Nothing Then replacedEndPoint.Stop()
         LastMessageTime = Now
     End Sub
 

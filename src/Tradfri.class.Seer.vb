@@ -1165,6 +1165,7 @@ Public Class CurrentPlugin
             Log("Updating existing hub", LogType.Debug)
             Trådfri.Hubs(hubNumber - 1).IPaddress = ip
             Trådfri.Hubs(hubNumber - 1).Key = key
+            Trådfri.Hubs(hubNumber - 1).InitializeCoAP()
         Else
             Log("Adding new hub", LogType.Debug)
             If ip <> "" AndAlso key <> "" Then

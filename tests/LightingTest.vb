@@ -21,12 +21,16 @@ Public Class LightingTest
         Gateway.Dispose()
     End Sub
 
-    ''' <summary>
-    ''' Adds the hub on the hub page, then waits until the group's devices are made, the last step
-    ''' of discovery.
-    ''' </summary>
     Private Sub AddHubOnHubPage()
         Start()
+        SaveHubOnHubPage()
+    End Sub
+
+    ''' <summary>
+    ''' Saves the hub on the hub page, then waits until the group's devices are made, the last step
+    ''' of discovery.
+    ''' </summary>
+    Private Sub SaveHubOnHubPage()
         Post("TradfriSeerHubs", "id=oTextboxIP&TextboxIP=" & GatewayIP)
         Post("TradfriSeerHubs", "id=oTextboxKey&TextboxKey=" & GatewayKey)
         Assert.Contains("Hub saved!", Post("TradfriSeerHubs", "id=oButtonAddHub"))
@@ -135,7 +139,7 @@ Public Class LightingTest
     End Sub
 
     <Fact>
-    Public Sub WrongKeyGetsNoDevicesAndNothingHangs()
+    Public Sub WrongKeyGetsNoDevicesUntilTheRightKeyIsSaved()
         Host.SaveINISetting("Settings", "DebugLog", "True", "TradfriSeer.ini")
         Start("WrongKey456")
 
@@ -143,6 +147,10 @@ Public Class LightingTest
         Assert.Empty(Trådfri.Bulbs)
         Assert.Empty(Trådfri.Groups)
         Assert.Equal(1, Host.Devices.Count)
+
+        SaveHubOnHubPage()
+        Assert.Equal(3, Trådfri.Bulbs.Count)
+        Assert.Equal(1 + 12, Host.Devices.Count)
     End Sub
 
     <Fact>
