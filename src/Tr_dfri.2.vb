@@ -178,7 +178,7 @@ Public Class TrådfriCommand
                 End If
             End If
         Catch ex As Exception
-
+            Log("Poll() ERROR: " & ex.Message, LogType.Error)
         End Try
 
 
@@ -395,8 +395,9 @@ Public Class TrådfriHub
             ' The lock is held for the whole ping (Ping.Send defaults to a 5 second timeout), so
             ' IsOnline readers and the offline marking in PerformQuery wait until it finishes.
             SyncLock PingSyncHandle
-                Dim pingRequest As New System.Net.NetworkInformation.Ping()
-                _isOnline = pingRequest.Send(IPaddress).Status = System.Net.NetworkInformation.IPStatus.Success
+                Using pingRequest As New System.Net.NetworkInformation.Ping()
+                    _isOnline = pingRequest.Send(IPaddress).Status = System.Net.NetworkInformation.IPStatus.Success
+                End Using
                 If plugin.Settings.LogPoll Then Log("Ping result for hub " & IPaddress & ": " & IIf(_isOnline, "Online", "Offline"), LogType.Debug)
 
                 'update root device status

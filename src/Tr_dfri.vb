@@ -116,6 +116,7 @@ Public MustInherit Class Trådfri
 
         For Each sceneNumber As Integer In scenes
             Dim jsonString As String = GetHub(key).PerformQuery("/15005/" & groupID & "/" & sceneNumber)
+            If jsonString = "" Then Continue For
             Dim jsonObj As JObject = JObject.Parse(jsonString)
             Dim sceneName As String = ""
             sceneName = (jsonObj.SelectToken(CStr(9001))).ToString

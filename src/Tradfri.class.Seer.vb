@@ -1016,7 +1016,7 @@ Public Class CurrentPlugin
 
     ''' <summary>
     ''' The scene device keeps the group's Key and ID, and ConfigureSceneDevice finds the group's
-    ''' scenes by that ID.
+    ''' scenes by that Key and ID.
     ''' </summary>
     Private Function CreateSceneDevice(deviceName As String, key As String, ID As Integer, rootRef As Integer) As Integer
         Try 'Create a new device
@@ -1048,10 +1048,10 @@ Public Class CurrentPlugin
 
     Private Function ConfigureSceneDevice(device As DeviceClass, ID As Integer) As Boolean
         Try
-            ' The group is matched by ID alone, not by hub key. If no group has this ID,
-            ' FirstOrDefault returns Nothing, and the exception raised below is caught, logged,
-            ' and returns False.
-            Dim scenes As List(Of TrådfriScene) = Trådfri.Groups.Where(Function(d As TrådfriGroup) d.ID = ID).FirstOrDefault.Scenes
+            ' The group is matched by ID and by the hub key in the device's description. If no
+            ' group matches, FirstOrDefault returns Nothing, and the exception raised below is
+            ' caught, logged, and returns False.
+            Dim scenes As List(Of TrådfriScene) = Trådfri.Groups.Where(Function(d As TrådfriGroup) d.ID = ID And d.Key = GetKeyFromDevice(device)).FirstOrDefault.Scenes
 
             Dim rootRef As Integer = device.Ref(hs)
             device.Can_Dim(hs) = False
@@ -1184,14 +1184,17 @@ Public Class CurrentPlugin
         Try
             ' The shared bulb list is emptied before any hub answers. Until GetBulbs finishes,
             ' lookups by device ref such as those in SetIOMulti find nothing.
-            Trådfri.Bulbs.Clear()
+            SyncLock Trådfri.SyncHandle
+                Trådfri.Bulbs.Clear()
+            End SyncLock
             For Each hub In Trådfri.Hubs
                 If hub.IsOnline = False Then
                     Log("GetBulbListWhenHubIsOnline(): Waiting for hub to be online...", LogType.Debug)
                 End If
-                ' Polls every 250 ms with no timeout. An offline hub holds up every hub after it
-                ' in the list.
-                Do Until hub.IsOnline
+                ' Polls every 250 ms for up to 30 seconds, so an offline hub holds up no hub after
+                ' it in the list. Queries to a hub still offline then return at once.
+                Dim waitUntil As Date = Now.AddSeconds(30)
+                Do Until hub.IsOnline OrElse Now > waitUntil
                     Thread.Sleep(250)
                 Loop
                 Log("GetBulbListWhenHubIsOnline(): Hub is online, getting bulbs...", LogType.Debug)
@@ -1221,12 +1224,15 @@ Public Class CurrentPlugin
         Try
             ' As with bulbs, the shared group list is empty until every hub has answered
             ' GetGroups.
-            Trådfri.Groups.Clear()
+            SyncLock Trådfri.SyncHandle
+                Trådfri.Groups.Clear()
+            End SyncLock
             For Each hub In Trådfri.Hubs
                 If hub.IsOnline = False Then
                     Log("GetGroupsListWhenHubIsOnline(): Waiting for hub to be online...", LogType.Debug)
                 End If
-                Do Until hub.IsOnline
+                Dim waitUntil As Date = Now.AddSeconds(30)
+                Do Until hub.IsOnline OrElse Now > waitUntil
                     Thread.Sleep(250)
                 Loop
                 Log("GetGroupsListWhenHubIsOnline(): Hub is online, getting groups...", LogType.Debug)
@@ -1355,40 +1361,43 @@ Public Class CurrentPlugin
         For Each CC In colSend
             Log("SetIOMulti triggered, checking CAPI '" & CC.Label & "' on device " & CStr(CC.Ref), LogType.Debug)
             Dim device As DeviceClass = hs.GetDeviceByRef(CC.Ref)
-            Select Case GetTypeFromDevice(device)
-                Case "Hub"
-                Case "Bulb"
-                    ' The bulb is matched by its stored main device ref. While a rescan has
-                    ' emptied Trådfri.Bulbs, or before refs are assigned, there is no match and
-                    ' the command is dropped without a log entry.
-                    Dim bulb As TrådfriBulb = Trådfri.Bulbs.Where(Function(b As TrådfriBulb) b.MainDeviceRef = CC.Ref).FirstOrDefault
-                    If bulb IsNot Nothing Then
-                        bulb.SetDimLevelAsync(CInt(CC.ControlValue))
-                    End If
-                Case "Group"
-                    Dim group As TrådfriGroup = Trådfri.Groups.Where(Function(g As TrådfriGroup) g.MainDeviceRef = CC.Ref).FirstOrDefault
-                    If group IsNot Nothing Then
-                        group.SetDimLevelAsync(CInt(CC.ControlValue))
-                    End If
-                Case "Scene"
-                    Dim group As TrådfriGroup = Trådfri.Groups.Where(Function(g As TrådfriGroup) g.SceneDeviceRef = CC.Ref).FirstOrDefault
-                    If group IsNot Nothing Then
-                        group.SetSceneAsync(CInt(CC.ControlValue))
-                    End If
-                Case "ColorTemperature"
-                    Dim bulb As TrådfriBulb = Trådfri.Bulbs.Concat(Trådfri.Groups).Where(Function(b As TrådfriBulb) b.TemperatureDeviceRef = CC.Ref).FirstOrDefault
-                    If bulb IsNot Nothing Then
-                        ' The chosen value is cast to ColorName. The temperature device offers
-                        ' ColorTemperature values and the colour device offers ColorName values,
-                        ' and both are read here as ColorName members.
-                        bulb.SetColorAsync(CType(CInt(CC.ControlValue), TrådfriBulb.ColorName))
-                    End If
-                Case "TransitionTime"
-                    ' Only the device value is stored here, rounded to one decimal. Math.Round
-                    ' rounds halves to even, so 2.46 gives 2.5 and 2.25 gives 2.2. Passing True
-                    ' lets HomeSeer events trigger on the change.
-                    hs.SetDeviceValueByRef(CC.Ref, Math.Round(CC.ControlValue, 1), True)
-            End Select
+            ' The lists are read under SyncHandle, as a rescan clears and refills them.
+            SyncLock Trådfri.SyncHandle
+                Select Case GetTypeFromDevice(device)
+                    Case "Hub"
+                    Case "Bulb"
+                        ' The bulb is matched by its stored main device ref. While a rescan has
+                        ' emptied Trådfri.Bulbs, or before refs are assigned, there is no match and
+                        ' the command is dropped without a log entry.
+                        Dim bulb As TrådfriBulb = Trådfri.Bulbs.Where(Function(b As TrådfriBulb) b.MainDeviceRef = CC.Ref).FirstOrDefault
+                        If bulb IsNot Nothing Then
+                            bulb.SetDimLevelAsync(CInt(CC.ControlValue))
+                        End If
+                    Case "Group"
+                        Dim group As TrådfriGroup = Trådfri.Groups.Where(Function(g As TrådfriGroup) g.MainDeviceRef = CC.Ref).FirstOrDefault
+                        If group IsNot Nothing Then
+                            group.SetDimLevelAsync(CInt(CC.ControlValue))
+                        End If
+                    Case "Scene"
+                        Dim group As TrådfriGroup = Trådfri.Groups.Where(Function(g As TrådfriGroup) g.SceneDeviceRef = CC.Ref).FirstOrDefault
+                        If group IsNot Nothing Then
+                            group.SetSceneAsync(CInt(CC.ControlValue))
+                        End If
+                    Case "ColorTemperature"
+                        Dim bulb As TrådfriBulb = Trådfri.Bulbs.Concat(Trådfri.Groups).Where(Function(b As TrådfriBulb) b.TemperatureDeviceRef = CC.Ref).FirstOrDefault
+                        If bulb IsNot Nothing Then
+                            ' The chosen value is cast to ColorName. The temperature device offers
+                            ' ColorTemperature values and the colour device offers ColorName values,
+                            ' and both are read here as ColorName members.
+                            bulb.SetColorAsync(CType(CInt(CC.ControlValue), TrådfriBulb.ColorName))
+                        End If
+                    Case "TransitionTime"
+                        ' Only the device value is stored here, rounded to one decimal. Math.Round
+                        ' rounds halves to even, so 2.46 gives 2.5 and 2.25 gives 2.2. Passing True
+                        ' lets HomeSeer events trigger on the change.
+                        hs.SetDeviceValueByRef(CC.Ref, Math.Round(CC.ControlValue, 1), True)
+                End Select
+            End SyncLock
         Next
     End Sub
 #End Region

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 Imports HomeSeerAPI
 Imports HSPI_TradfriSeer
 Imports Newtonsoft.Json.Linq
@@ -79,6 +80,37 @@ Public Class LightingTest
         Assert.True(WaitFor(Function() Trådfri.Bulbs.Count = 3 AndAlso Trådfri.Bulbs.All(Function(b) Not found.Contains(b) AndAlso b.TransitionTimeDeviceRef > 0)))
         Assert.Equal(12, Host.Devices.Count)
         Assert.Equal(found.Select(Function(b) b.MainDeviceRef), Trådfri.Bulbs.Select(Function(b) b.MainDeviceRef))
+    End Sub
+
+    <Fact>
+    Public Sub ASwitchedOffHubHoldsUpNoOtherHubInARescan()
+        Start()
+        Dim switchedOff As New TrådfriHub("127.0.0.3", "SwitchedOff1")
+        switchedOff.Dispose()
+        CType(GetType(TrådfriHub).GetField("PingThread", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(switchedOff), Threading.Thread).Join()
+        GetType(TrådfriHub).GetField("_isOnline", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(switchedOff, False)
+        Trådfri.Hubs.Add(switchedOff)
+        Trådfri.Hubs.Add(New TrådfriHub(GatewayIP, GatewayKey))
+
+        Post("TradfriSeerHubs", "id=oButtonRescanHub")
+        Assert.True(WaitFor(Function() Trådfri.Bulbs.Count = 3 AndAlso Trådfri.Bulbs.All(Function(b) b.MainDeviceRef > 0), 60))
+    End Sub
+
+    <Fact>
+    Public Sub SceneDevicesListTheScenesOfTheirOwnHubsGroup()
+        Using other As New TradfriGateway.Gateway("OtherKey789", Path.Combine(AppContext.BaseDirectory, "gateway.json"), "127.0.0.3")
+            other.State("/15005/131073/196608")("9001") = "Night"
+            other.Start()
+            Host.SaveINISetting("Hubs", "HubIP_1", GatewayIP, "TradfriSeer.ini")
+            Host.SaveINISetting("Hubs", "HubKey_1", GatewayKey, "TradfriSeer.ini")
+            Host.SaveINISetting("Hubs", "HubIP_2", "127.0.0.3", "TradfriSeer.ini")
+            Host.SaveINISetting("Hubs", "HubKey_2", "OtherKey789", "TradfriSeer.ini")
+            Start()
+
+            Assert.True(WaitFor(Function() Trådfri.Groups.Count = 2 AndAlso Trådfri.Groups.All(Function(g) g.SceneDeviceRef > 0), 40))
+            Assert.True(WaitFor(Function() Statuses(Trådfri.Groups(1).SceneDeviceRef).Contains("Night")))
+            Assert.Equal({" ", "Relax", "Focus"}, Statuses(Trådfri.Groups(0).SceneDeviceRef))
+        End Using
     End Sub
 
     <Fact>
