@@ -353,7 +353,7 @@ Public Class CurrentPlugin
                     ' The same child ref gets temperature pairs for WhiteAdjustable bulbs and
                     ' colour pairs for RGBW bulbs. Other bulb types leave it unchanged.
                     If bulb.BulbType = TrådfriBulb.BulbTypes.WhiteAdjustable Then
-                        ConfigureTemperatueDevice(hs.GetDeviceByRef(bulb.TemperatureDeviceRef))
+                        ConfigureTemperatureDevice(hs.GetDeviceByRef(bulb.TemperatureDeviceRef))
                     ElseIf bulb.BulbType = TrådfriBulb.BulbTypes.RGBW Then
                         ConfigureColorDevice(hs.GetDeviceByRef(bulb.TemperatureDeviceRef))
                     End If
@@ -411,7 +411,7 @@ Public Class CurrentPlugin
                     ConfigureMainDevice(hs.GetDeviceByRef(group.MainDeviceRef), group, TrådfriDevice.DeviceTypes.Group)
                 End If
                 If group.TemperatureDeviceRef > 0 Then
-                    ConfigureTemperatueDevice(hs.GetDeviceByRef(group.TemperatureDeviceRef))
+                    ConfigureTemperatureDevice(hs.GetDeviceByRef(group.TemperatureDeviceRef))
                 End If
 
 
@@ -763,7 +763,7 @@ Public Class CurrentPlugin
 
             hs.SaveEventsDevices()
             If bulb.BulbType = TrådfriBulb.BulbTypes.WhiteAdjustable Then
-                ConfigureTemperatueDevice(dvc)
+                ConfigureTemperatureDevice(dvc)
             ElseIf bulb.BulbType = TrådfriBulb.BulbTypes.RGBW Then
                 ConfigureColorDevice(dvc)
             End If
@@ -775,7 +775,7 @@ Public Class CurrentPlugin
         Return 0
     End Function
 
-    Private Function ConfigureTemperatueDevice(device As DeviceClass, Optional RGB_device As Boolean = False) As Boolean
+    Private Function ConfigureTemperatureDevice(device As DeviceClass, Optional RGB_device As Boolean = False) As Boolean
         Try
             Dim rootRef As Integer = device.Ref(hs)
             device.Can_Dim(hs) = False

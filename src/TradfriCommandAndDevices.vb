@@ -255,8 +255,8 @@ Public Class TrådfriGroup
         Return Trådfri.GetHub(Me.Key).PerformQuery("/15004/" & ID, json)
     End Function
     Public Overrides Function SetDimLevelDirectAsByte(ByVal level As Byte) As Boolean
-        Dim trasitionTime = GetTransitionTime()
-        Dim json = "{""5851"":" & level.ToString & ",""5712"":" & trasitionTime & "}"
+        Dim transitionTime = GetTransitionTime()
+        Dim json = "{""5851"":" & level.ToString & ",""5712"":" & transitionTime & "}"
         Return Trådfri.GetHub(Key).PerformQuery("/15004/" & ID, json)
     End Function
     Public Overrides Function TurnOn() As Boolean
