@@ -34,19 +34,19 @@ Public MustInherit Class Trådfri
 
     Public Shared Function GetDeviceByJSON(ByVal HubKey As String, ByVal jsonString As String) As TrådfriDevice
         Dim jsonObj As JObject = JObject.Parse(jsonString)
-        Dim deviceID As Integer = CInt((jsonObj.SelectToken(CStr(9003))).ToString)
-        Dim deviceTypeCode As Integer = CInt((jsonObj.SelectToken(CStr(5750))).ToString)
+        Dim deviceID As Integer = CInt(jsonObj.SelectToken(CStr(TrådfriDevice.Parameters.ID)).ToString)
+        Dim deviceTypeCode As Integer = CInt(jsonObj.SelectToken(CStr(TrådfriDevice.Parameters.TYPE)).ToString)
 
         'Light bulb
-        If deviceTypeCode = 2 Then
+        If deviceTypeCode = TrådfriDevice.DeviceTypes.Bulb Then
             Dim tmpBulb = New TrådfriBulb(HubKey)
-            Dim deviceTypeString As String = (jsonObj.SelectToken("3").SelectToken("1")).ToString
+            Dim deviceTypeString As String = jsonObj.SelectToken("3").SelectToken("1").ToString
             ' Order matters: "CWS" also contains "WS", so the second test must run last to upgrade
             ' colour bulbs to RGBW.
             If deviceTypeString.Contains("WS") Then tmpBulb.BulbType = TrådfriBulb.BulbTypes.WhiteAdjustable
             If deviceTypeString.Contains("CWS") Then tmpBulb.BulbType = TrådfriBulb.BulbTypes.RGBW
             tmpBulb.DeviceTypeString = deviceTypeString
-            tmpBulb.Name = (jsonObj.SelectToken(CStr(9001))).ToString
+            tmpBulb.Name = jsonObj.SelectToken(CStr(TrådfriDevice.Parameters.NAME)).ToString
             tmpBulb.ID = deviceID
             tmpBulb.GetDimLevel(jsonString)
             tmpBulb.GetColor(jsonString)
@@ -71,10 +71,10 @@ Public MustInherit Class Trådfri
 
     Public Shared Function GetGroupByJSON(ByVal HubKey As String, ByVal jsonString As String) As TrådfriGroup
         Dim jsonObj As JObject = JObject.Parse(jsonString)
-        Dim ID As Integer = CInt((jsonObj.SelectToken(CStr(9003))).ToString)
+        Dim ID As Integer = CInt(jsonObj.SelectToken(CStr(TrådfriDevice.Parameters.ID)).ToString)
         Dim group As New TrådfriGroup(HubKey)
         group.DeviceTypeString = "Group"
-        group.Name = (jsonObj.SelectToken(CStr(9001))).ToString
+        group.Name = jsonObj.SelectToken(CStr(TrådfriDevice.Parameters.NAME)).ToString
         group.ID = ID
         ' Groups are always treated as white-adjustable and no colour is read for them.
         group.BulbType = TrådfriBulb.BulbTypes.WhiteAdjustable
@@ -118,8 +118,7 @@ Public MustInherit Class Trådfri
             Dim jsonString As String = GetHub(key).PerformQuery("/15005/" & groupID & "/" & sceneNumber)
             If jsonString = "" Then Continue For
             Dim jsonObj As JObject = JObject.Parse(jsonString)
-            Dim sceneName As String = ""
-            sceneName = (jsonObj.SelectToken(CStr(9001))).ToString
+            Dim sceneName As String = jsonObj.SelectToken(CStr(TrådfriDevice.Parameters.NAME)).ToString
             Dim scene As New TrådfriScene(sceneNumber, sceneName)
             Result.Add(scene)
 
@@ -133,7 +132,7 @@ Public MustInherit Class Trådfri
 #Region "Supporting functions"
     Public Shared Function GetHub(ByVal key As String) As TrådfriHub
         ' Gives Nothing when no hub has this key.
-        Return Hubs.Where(Function(h) h.Key = key).Select(Function(x) x).FirstOrDefault
+        Return Hubs.Where(Function(h) h.Key = key).FirstOrDefault
     End Function
 #End Region
 

@@ -71,7 +71,7 @@ Public Class TrådfriBulb
         Dim transTime As Integer = GetTransitionTime()
         ' Enum "X" pads to 8 hex digits for Integer; Substring(2) keeps the low 6. For example,
         ' 255 gives "000000FF", which becomes "0000ff".
-        Dim command As String = """5706"":""" & CType(color, ColorName).ToString("X").Substring(2).ToLower & """"
+        Dim command As String = """5706"":""" & color.ToString("X").Substring(2).ToLower & """"
         command = "{""3311"":[{" & command & ",""5712"":" & CStr(transTime) & "}]}"
         Return Trådfri.GetHub(Key).PerformQuery("/15001/" & ID, command)
     End Function
@@ -96,8 +96,7 @@ Public Class TrådfriBulb
             Return TurnOn()
         Else
             ' For example, 50% becomes 127.
-            Dim bytevalue As Byte = PercentToByte(level)
-            Return SetDimLevelDirectAsByte(bytevalue)
+            Return SetDimLevelDirectAsByte(PercentToByte(level))
         End If
     End Function
 
@@ -115,22 +114,19 @@ Public Class TrådfriBulb
     Public Overridable Function SetDimLevelDirectAsByte(ByVal level As Byte) As Boolean
         Dim transTime As Integer = GetTransitionTime()
         Dim jsonfmt = "{""3311"":[{""5851"":" & level.ToString & ",""5712"":" & CStr(transTime) & "}]}"
-        Dim success As Boolean = Trådfri.GetHub(Key).PerformQuery("/15001/" & ID, jsonfmt)
-        Return success
+        Return Trådfri.GetHub(Key).PerformQuery("/15001/" & ID, jsonfmt)
     End Function
 
     Public Overridable Function TurnOn() As Boolean
         Dim transTime As Integer = GetTransitionTime()
         Dim jsonfmt = "{""3311"":[{""5850"":1,""5712"":" & CStr(transTime) & "}]}"
-        Dim success As Boolean = Trådfri.GetHub(Key).PerformQuery("/15001/" & ID, jsonfmt)
-        Return success
+        Return Trådfri.GetHub(Key).PerformQuery("/15001/" & ID, jsonfmt)
     End Function
 
     Public Overridable Function TurnOff() As Boolean
         Dim transTime As Integer = GetTransitionTime()
         Dim jsonfmt = "{""3311"":[{""5850"":0,""5712"":" & CStr(transTime) & "}]}"
-        Dim success As Boolean = Trådfri.GetHub(Key).PerformQuery("/15001/" & ID, jsonfmt)
-        Return success
+        Return Trådfri.GetHub(Key).PerformQuery("/15001/" & ID, jsonfmt)
     End Function
 
     Public Overridable Function Poll() As Boolean
@@ -162,11 +158,11 @@ Public Class TrådfriBulb
             Dim byteValue As Integer = 0
             ' When the bulb is off, byteValue stays 0, so Value reads 0% whatever brightness is
             ' stored.
-            If (jsonObj.SelectToken(CStr(3311))).HasValues Then        'Get the on/off value
-                Dim childObj As JToken = jsonObj.SelectToken(CStr(3311))(0)
+            If jsonObj.SelectToken(CStr(Parameters.LIGHT_CONTROL)).HasValues Then        'Get the on/off value
+                Dim childObj As JToken = jsonObj.SelectToken(CStr(Parameters.LIGHT_CONTROL))(0)
                 'On/off state has priority
-                If CInt(childObj.SelectToken(CStr(5850), False).ToString) <> 0 Then
-                    byteValue = CInt(childObj.SelectToken(CStr(5851), False).ToString)
+                If CInt(childObj.SelectToken(CStr(Parameters.POWERSTATE), False).ToString) <> 0 Then
+                    byteValue = CInt(childObj.SelectToken(CStr(Parameters.DIMLEVEL), False).ToString)
                 End If
             End If
             ' A raw value above 255 makes CByte throw, which is caught, and the result is -1.
@@ -185,10 +181,9 @@ Public Class TrådfriBulb
             End If
 
             Dim jsonObj As JObject = JObject.Parse(jsonString)
-            If (jsonObj.SelectToken(CStr(3311))).HasValues Then
+            If jsonObj.SelectToken(CStr(Parameters.LIGHT_CONTROL)).HasValues Then
                 ' The hex string is parsed base 16; for example, "0000ff" gives 255.
-                Dim newColor As ColorName = CType(Convert.ToInt32((jsonObj.SelectToken(CStr(3311))(0).SelectToken(CStr(5706), False).ToString), 16), ColorName)
-                Me.Color = newColor
+                Me.Color = CType(Convert.ToInt32(jsonObj.SelectToken(CStr(Parameters.LIGHT_CONTROL))(0).SelectToken(CStr(Parameters.COLOR), False).ToString, 16), ColorName)
                 Return Me.Color
             End If
         Catch ex As Exception
@@ -220,7 +215,6 @@ Public Class TrådfriBulb
         If level > 100 Then level = 100
         If level < 0 Then level = 0
         ' For example, 50 gives 127 and 1 gives 3 (2.54 rounded).
-        Dim bytevalue As Byte = CByte(Math.Round(level * 254 / 100, 0))
-        Return bytevalue
+        Return CByte(Math.Round(level * 254 / 100, 0))
     End Function
 End Class
