@@ -148,8 +148,7 @@ Public Class CurrentPlugin
     ''' This will access levels for this plugin. Please see constants in the HomeSeerAPI module.
     ''' </summary>
     Function AccessLevel() As Integer
-        Dim retVal As Integer = 1
-        Return retVal
+        Return 1
     End Function
 
 #End Region
@@ -229,12 +228,11 @@ Public Class CurrentPlugin
         Log("Plugin devices found count: " & trådfriDevices.Count, LogType.Normal)
 
         For Each hub In Trådfri.Hubs
-            ' This local copy is captured by the deferred Where query. Count and FirstOrDefault
-            ' each run the query again within this iteration.
-            Dim y = hub
+            ' The Where query is deferred, so Count and FirstOrDefault each run it again within
+            ' this iteration.
             ' A hub device is identified by Type "Hub" plus its key. It has no ID, so
             ' GetIDFromDevice would give 0 for it.
-            Dim filteredHub = trådfriDevices.Where(Function(d As DeviceClass) GetTypeFromDevice(d) = "Hub" And GetKeyFromDevice(d) = y.Key)
+            Dim filteredHub = trådfriDevices.Where(Function(d As DeviceClass) GetTypeFromDevice(d) = "Hub" And GetKeyFromDevice(d) = hub.Key)
             ' When no device exists one is created. Otherwise the first match is reused, so any
             ' duplicate devices are ignored.
             If filteredHub.Count = 0 Then
@@ -304,10 +302,9 @@ Public Class CurrentPlugin
         Dim list As List(Of TrådfriBulb) = Trådfri.Bulbs.ToList
         Try
             For Each bulb In list
-                Dim y = bulb
                 ' A device matches only when Type, Key and ID all agree, so the same ID on two
                 ' hubs maps to two devices.
-                Dim filteredDevice = trådfriDevices.Where(Function(d As DeviceClass) GetTypeFromDevice(d) = TrådfriDevice.DeviceTypes.Bulb.ToString And GetKeyFromDevice(d) = y.Key And GetIDFromDevice(d) = y.ID)
+                Dim filteredDevice = trådfriDevices.Where(Function(d As DeviceClass) GetTypeFromDevice(d) = TrådfriDevice.DeviceTypes.Bulb.ToString And GetKeyFromDevice(d) = bulb.Key And GetIDFromDevice(d) = bulb.ID)
                 Dim rootDevice As DeviceClass = Nothing
                 If filteredDevice.Count = 0 Then
                     Log("Creating device for bulb with key: " & bulb.Key & ", ID=" & bulb.ID, LogType.Debug)
@@ -373,8 +370,7 @@ Public Class CurrentPlugin
         Dim list As List(Of TrådfriGroup) = Trådfri.Groups.ToList
         Try
             For Each group In list
-                Dim y = group
-                Dim filteredDevice = trådfriDevices.Where(Function(d As DeviceClass) GetTypeFromDevice(d) = TrådfriDevice.DeviceTypes.Group.ToString And GetKeyFromDevice(d) = y.Key And GetIDFromDevice(d) = y.ID)
+                Dim filteredDevice = trådfriDevices.Where(Function(d As DeviceClass) GetTypeFromDevice(d) = TrådfriDevice.DeviceTypes.Group.ToString And GetKeyFromDevice(d) = group.Key And GetIDFromDevice(d) = group.ID)
                 Dim rootDevice As DeviceClass = Nothing
                 If filteredDevice.Count = 0 Then
                     Log("Creating device for Group with key: " & group.Key & ", ID=" & group.ID, LogType.Debug)
@@ -1569,15 +1565,13 @@ Public Class CurrentPlugin
             DeSerializeObject(TrigInfo.DataIn, trigger)
         End If
 
-        Dim parts As Collections.Specialized.NameValueCollection
-        parts = PostData
         Try
-            For Each key As String In parts.Keys
+            For Each key As String In PostData.Keys
                 If key Is Nothing Then Continue For
                 If String.IsNullOrEmpty(key.Trim) Then Continue For
                 Select Case True
                     Case key.Contains("SomeValue_" & UID)
-                        trigger.Add(parts(key), key)
+                        trigger.Add(PostData(key), key)
                 End Select
             Next
             ' The error text goes back to HomeSeer in sResult. An empty sResult means success.
@@ -1763,17 +1757,15 @@ Public Class CurrentPlugin
             DeSerializeObject(ActInfo.DataIn, action)
         End If
 
-        Dim parts As Collections.Specialized.NameValueCollection
-        parts = PostData
         Try
-            For Each key As String In parts.Keys
+            For Each key As String In PostData.Keys
                 If key Is Nothing Then Continue For
                 If String.IsNullOrEmpty(key.Trim) Then Continue For
                 Select Case True
                     ' Only fields for this UID are stored, and posts for other actions on the same
                     ' page are ignored.
                     Case key.Contains("HouseCodes_" & UID), key.Contains("DeviceCodes_" & UID)
-                        action.Add(parts(key), key)
+                        action.Add(PostData(key), key)
                 End Select
             Next
             If Not SerializeObject(action, Ret.DataOut) Then

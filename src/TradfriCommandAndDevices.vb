@@ -114,7 +114,7 @@ Public Class TrådfriCommand
         Dim bulbs As New List(Of TrådfriBulb)
         For Each lampID In allItems
             ' IDs the hub returns no device for are skipped.
-            Dim device = GetDeviceByID(key, CInt(lampID))
+            Dim device = GetDeviceByID(key, lampID)
             If Not device Is Nothing Then
                 bulbs.Add(device)
             End If
@@ -130,7 +130,7 @@ Public Class TrådfriCommand
         'foreach found device, get more details
         Dim groups As New List(Of TrådfriGroup)
         For Each groupId In allItems
-            Dim Group = GetGroupByID(key, CInt(groupId))
+            Dim Group = GetGroupByID(key, groupId)
             If Not Group Is Nothing Then
                 groups.Add(Group)
             End If
@@ -160,7 +160,7 @@ Public Class TrådfriCommand
                     hs.SetDeviceValueByRef(device.MainDeviceRef, CDbl(device.Value), True)
                 End If
                 If device.Color <> CInt(hs.DeviceValue(device.TemperatureDeviceRef)) Then
-                    hs.SetDeviceValueByRef(device.TemperatureDeviceRef, CDbl(CInt(device.Color)), True)
+                    hs.SetDeviceValueByRef(device.TemperatureDeviceRef, CDbl(device.Color), True)
                 End If
                 ' This is an exact type match, so only a TrådfriGroup, not a subclass of it,
                 ' updates the scene device.
@@ -408,7 +408,7 @@ Public Class TrådfriHub
                         hs.SetDeviceValueByRef(DeviceRef, newRootState, True)
                     End If
                 Catch ex As Exception
-                    Utils.Log("Ping(), couldn't update root status: " & ex.Message, LogType.Error)
+                    Log("Ping(), couldn't update root status: " & ex.Message, LogType.Error)
                 End Try
 
             End SyncLock

@@ -51,7 +51,7 @@ Public Class web_HubPage
                 Console.WriteLine("oCheckboxLogTimer: " & parts("CheckboxLogTimer"))
                 'The return strings are "checked" or undefined (not checked).
                 'The checkbox state is streamed in postbacks only if checked.
-                Dim value As Boolean = If(parts("CheckboxLogTimer") = "checked", True, False)
+                Dim value As Boolean = parts("CheckboxLogTimer") = "checked"
                 plugin.Settings.LogTimerElapsed = value
                 ' The rebuilt checkbox takes its state from Settings, so the setting must be
                 ' assigned first.
@@ -61,7 +61,7 @@ Public Class web_HubPage
                 Console.WriteLine("oCheckboxDebugLogging: " & parts("CheckboxDebugLogging"))
                 ' An unchecked box is not posted, so the lookup gives Nothing and the value
                 ' becomes False.
-                Dim value As Boolean = If(parts("CheckboxDebugLogging") = "checked", True, False)
+                Dim value As Boolean = parts("CheckboxDebugLogging") = "checked"
                 plugin.Settings.DebugLog = value
                 BuildCheckbox("CheckboxDebugLogging", True)
                 PostMessage("Debug logging " & If(value, "ON", "OFF"))
@@ -69,7 +69,7 @@ Public Class web_HubPage
                 Console.WriteLine("oCheckboxLogPoll: " & parts("CheckboxLogPoll"))
                 'The return strings are "checked" or undefined (not checked).
                 'The checkbox state is streamed in postbacks only if checked.
-                Dim value As Boolean = If(parts("CheckboxLogPoll") = "checked", True, False)
+                Dim value As Boolean = parts("CheckboxLogPoll") = "checked"
                 plugin.Settings.LogPoll = value
                 BuildCheckbox("CheckboxLogPoll", True)
                 PostMessage("Logging polls and pings: " & value)
@@ -390,7 +390,7 @@ Public Class web_HubPage
 
         For Each v In list
             ' Only an exact match with the stored setting is preselected.
-            DL.AddItem(v, v, If(v = selectedValue, True, False))
+            DL.AddItem(v, v, v = selectedValue)
         Next
         'finalize
         '========
